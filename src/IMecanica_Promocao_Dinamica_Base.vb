@@ -1,0 +1,2 @@
+Public Interface IMecanica_Promocao_Dinamica_Base
+End Interface
