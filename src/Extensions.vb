@@ -154,8 +154,8 @@ Public Module Extensions
     Public Function Tabelas_Preco(Of T As IMecanica_Promocao_Dinamica_Itens)(Itens As IEnumerable(Of T), ParamArray Nomes As String()) As IEnumerable(Of T)
         If Not Nomes.Any Then Return Itens
         ' Names are compared in upper case with the invariant culture, so "varejo" and
-        ' "VAREJO" match.
-        Return (From I In Itens Where Nomes.Select(Function(N) N.ToUpperInvariant()).Contains(Propriedades_Adicionais(Of String)(CType(I, IMecanica_Promocao_Dinamica_Itens), "Nome_Tabela_Preco").ToUpperInvariant()))
+        ' "VAREJO" match. An item without a name matches none.
+        Return (From I In Itens Where Nomes.Select(Function(N) N.ToUpperInvariant()).Contains(Propriedades_Adicionais(Of String)(CType(I, IMecanica_Promocao_Dinamica_Itens), "Nome_Tabela_Preco")?.ToUpperInvariant()))
     End Function
 
 End Module

@@ -113,6 +113,8 @@ Public Class Extensions_Testes
         Assert.Equal({1, 2}, Linhas(Tabelas_Preco(Itens, "VAREJO", "atacado")))
         ' An item without Ordem_Tabela_Preco reads 0.
         Assert.Equal({3}, Linhas(Tabelas_Preco(Itens.Append(New Item With {.Numero_Linha = 3}), 0)))
+        ' An item without Nome_Tabela_Preco matches no name.
+        Assert.Equal({1}, Linhas(Tabelas_Preco(Itens.Append(New Item With {.Numero_Linha = 3}), "varejo")))
     End Sub
 
     <Fact>
