@@ -110,10 +110,9 @@ Public Module Extensions
     End Function
 
     Public Function Propriedades_Adicionais(Of T)(Item As IMecanica_Promocao_Dinamica_Produtos_Condicionantes, Nome As String) As T
-        Dim CompNode = Item
-        Dim Prop = CompNode.[GetType]().GetProperty("Propriedades_Adicionais")
+        Dim Prop = Item.[GetType]().GetProperty("Propriedades_Adicionais")
         Dim Ad_Dict As Object = Nothing
-        If Prop IsNot Nothing Then Ad_Dict = Prop.GetValue(CompNode)
+        If Prop IsNot Nothing Then Ad_Dict = Prop.GetValue(Item)
         If Ad_Dict IsNot Nothing AndAlso TypeOf Ad_Dict Is IDictionary(Of String, Object) Then
             Dim DictObj = DirectCast(Ad_Dict, IDictionary(Of String, Object))
             If DictObj.ContainsKey(Nome) Then Return DirectCast(DictObj(Nome), T)
@@ -122,10 +121,9 @@ Public Module Extensions
     End Function
 
     Public Function Propriedades_Adicionais(Of T)(Item As IMecanica_Promocao_Dinamica_Produtos, Nome As String) As T
-        Dim CompNode = Item
-        Dim Prop = CompNode.[GetType]().GetProperty("Propriedades_Adicionais")
+        Dim Prop = Item.[GetType]().GetProperty("Propriedades_Adicionais")
         Dim Ad_Dict As Object = Nothing
-        If Prop IsNot Nothing Then Ad_Dict = Prop.GetValue(CompNode)
+        If Prop IsNot Nothing Then Ad_Dict = Prop.GetValue(Item)
         If Ad_Dict IsNot Nothing AndAlso TypeOf Ad_Dict Is IDictionary(Of String, Object) Then
             Dim DictObj = DirectCast(Ad_Dict, IDictionary(Of String, Object))
             If DictObj.ContainsKey(Nome) Then Return DirectCast(DictObj(Nome), T)
@@ -134,10 +132,9 @@ Public Module Extensions
     End Function
 
     Public Function Propriedades_Adicionais(Of T)(Item As IMecanica_Promocao_Dinamica_Itens, Nome As String) As T
-        Dim CompNode = Item
-        Dim Prop = CompNode.[GetType]().GetProperty("Propriedades_Adicionais")
+        Dim Prop = Item.[GetType]().GetProperty("Propriedades_Adicionais")
         Dim Ad_Dict As Object = Nothing
-        If Prop IsNot Nothing Then Ad_Dict = Prop.GetValue(CompNode)
+        If Prop IsNot Nothing Then Ad_Dict = Prop.GetValue(Item)
         If Ad_Dict IsNot Nothing AndAlso TypeOf Ad_Dict Is IDictionary(Of String, Object) Then
             Dim DictObj = DirectCast(Ad_Dict, IDictionary(Of String, Object))
             If DictObj.ContainsKey(Nome) Then Return DirectCast(DictObj(Nome), T)
