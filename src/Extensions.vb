@@ -145,14 +145,14 @@ Public Module Extensions
     Public Function Tabelas_Preco(Of T As IMecanica_Promocao_Dinamica_Itens)(Itens As IEnumerable(Of T), ParamArray Ordens As Integer()) As IEnumerable(Of T)
         If Not Ordens.Any Then Return Itens
         ' Items without "Ordem_Tabela_Preco" read as 0, so passing 0 also matches them.
-        Return (From I In Itens Where Ordens.Contains(Propriedades_Adicionais(Of Integer)(CType(I, IMecanica_Promocao_Dinamica_Itens), "Ordem_Tabela_Preco")))
+        Return (From I In Itens Where Ordens.Contains(Propriedades_Adicionais(Of Integer)(I, "Ordem_Tabela_Preco")))
     End Function
 
     Public Function Tabelas_Preco(Of T As IMecanica_Promocao_Dinamica_Itens)(Itens As IEnumerable(Of T), ParamArray Nomes As String()) As IEnumerable(Of T)
         If Not Nomes.Any Then Return Itens
         ' Names are compared in upper case with the invariant culture, so "varejo" and
         ' "VAREJO" match. An item without a name matches none.
-        Return (From I In Itens Where Nomes.Select(Function(N) N.ToUpperInvariant()).Contains(Propriedades_Adicionais(Of String)(CType(I, IMecanica_Promocao_Dinamica_Itens), "Nome_Tabela_Preco")?.ToUpperInvariant()))
+        Return (From I In Itens Where Nomes.Select(Function(N) N.ToUpperInvariant()).Contains(Propriedades_Adicionais(Of String)(I, "Nome_Tabela_Preco")?.ToUpperInvariant()))
     End Function
 
 End Module
